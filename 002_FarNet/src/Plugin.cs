@@ -28,6 +28,11 @@ namespace Far.Net
 			this.name=name;
 			this.instance=instance;
 		}
+		// Held by the host across the domain boundary, so its remoting lease must never run out.
+		public override object InitializeLifetimeService()
+		{
+			return null;
+		}
 		public override string ToString()
 		{
 			return name;

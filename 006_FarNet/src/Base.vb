@@ -17,6 +17,12 @@ Public Delegate Sub EditorBeforeCloseDelegate(ByVal Editor As Object)
 ''' default member, so the host can invoke the object itself.
 ''' </summary>
 Public Class HandlerWithOneArg
+    Inherits MarshalByRefObject
+    ' Held by the host across the domain boundary, so its remoting lease must never run out.
+    Public Overrides Function InitializeLifetimeService() As Object
+        Return Nothing
+    End Function
+
     Sub New(ByVal ref As FarOnPrefixDelegate)
         m_delegate = ref
     End Sub
@@ -42,6 +48,12 @@ End Class
 ''' Same adapter pattern as above, for delegates taking two arguments.
 ''' </summary>
 Public Class HandlerWithTwoArg
+    Inherits MarshalByRefObject
+    ' Held by the host across the domain boundary, so its remoting lease must never run out.
+    Public Overrides Function InitializeLifetimeService() As Object
+        Return Nothing
+    End Function
+
     Sub New(ByVal ref As PluginsMenuItemOnOpenDelegate)
         m_delegate = ref
     End Sub
@@ -65,6 +77,12 @@ End Class
 ''' reads them to decide what to register.
 ''' </summary>
 Public MustInherit Class FarNetPlugin
+    Inherits MarshalByRefObject
+    ' Held by the host across the domain boundary, so its remoting lease must never run out.
+    Public Overrides Function InitializeLifetimeService() As Object
+        Return Nothing
+    End Function
+
     Public ForFar As Boolean = True
     Protected oFar As Object
     ''' <summary>

@@ -48,13 +48,14 @@ GuidAttribute("6503CD4F-8713-4bc5-90E6-07A581899495")> _
 			Return m_Far
 		End Get
 		Set(ByVal value As Object)
-			' The teardown path unregisters the menu item, unloads the loader and then calls
-			' InitAll with Nothing, the same sequence ReloadAssemblies uses before it reloads.
+			' The teardown path unregisters the menu item, calls InitAll with Nothing so that each
+			' plug-in unregisters its own, and then unloads the loader, the same sequence
+			' ReloadAssemblies uses before it reloads.
 			If IsDBNull(value) Or IsNothing(value) Then
                    Try
                        m_Far.UnregisterPluginsMenuItem(m_Item)
-                       oLoader.Unload()
                        availablePlugins.InitAll(Nothing)
+                       oLoader.Unload()
                    Catch ex As Exception
                        MsgBox(ex.Message)
                    End Try
@@ -259,8 +260,8 @@ GuidAttribute("6503CD4F-8713-4bc5-90E6-07A581899495")> _
            ' SyncLock Me keeps two reloads from swapping the loader and the list at the same
            ' time.
            SyncLock Me
-               oLoader.Unload()
                availablePlugins.InitAll(Nothing)
+               oLoader.Unload()
                availablePlugins = Nothing
 
                ' A new Loader is needed because the old one was unloaded, and LoadUserAssemblies
