@@ -12,11 +12,7 @@ Module FarHost
         Dim automation As New FarObject
         Dim dispatcher As Object = CreateObject("Far.Plugins.NET")
         dispatcher.Far = automation
-        Dim line As String = Console.ReadLine()
-        Do Until line Is Nothing
-            automation.Execute(line)
-            line = Console.ReadLine()
-        Loop
+        automation.Run()
         dispatcher.Far = Nothing
     End Sub
 End Module
@@ -45,7 +41,7 @@ Public Class FarObject
     Private screens As Integer
 
     Public Sub Msg(ByVal text As String, Optional ByVal title As String = "")
-        Console.WriteLine("[{0}] {1}", title, text)
+        Console.WriteLine(If(title = "", text, "[" & title & "] " & text))
     End Sub
 
     Public Function CreateMessage() As Message
@@ -110,10 +106,21 @@ Public Class FarObject
     End Function
 
     ''' <summary>
+    ''' Runs the commands typed on standard input, one a line, until its end.
+    ''' </summary>
+    Public Sub Run()
+        Dim line As String = Console.ReadLine()
+        Do Until line Is Nothing
+            Execute(line)
+            line = Console.ReadLine()
+        Loop
+    End Sub
+
+    ''' <summary>
     ''' Runs one typed command: F11 [editor], cd, cur, sel, or prefix:text. An error thrown by a
     ''' plug-in is printed, as FAR shows it, and the host goes on.
     ''' </summary>
-    Public Sub Execute(ByVal line As String)
+    Private Sub Execute(ByVal line As String)
         Dim words() As String = line.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
         If words.Length = 0 Then Return
         Try
