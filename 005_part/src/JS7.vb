@@ -31,11 +31,7 @@ Namespace js4far
             End If
 
             If cr.Errors.HasErrors Then
-                Dim text As String = ""
-                For Each e As CompilerError In cr.Errors
-                    text &= e.ToString() & vbCrLf
-                Next
-                oFar.Msg(text, "JS7")
+                oFar.Msg(String.Join(vbLf, cr.Errors.Cast(Of CompilerError)()), "JS7")
                 Exit Sub
             End If
 
