@@ -210,7 +210,9 @@ End Class"
 
     <Fact>
     Public Sub Js7runner_ShowsTheHintOrTheCompilersAnswer()
-        Dim program As String = Drop("program.txt", "print(1)")
+        Dim program As String = Path.Combine(Path.GetTempPath(), "js7-program.js")
+        File.WriteAllText(program, "print(1)")
+        dropped.Add(program)
         Connect()
 
         Assert.Equal(String.Join(NL, {
