@@ -31,8 +31,8 @@ End Class
 Public Class FarObject
     Inherits HostObject
 
-    Public Const OPEN_PLUGINSMENU As Integer = 1
-    Public Const OPEN_EDITOR As Integer = 5
+    Private Const OPEN_PLUGINSMENU As Integer = 1
+    Private Const OPEN_EDITOR As Integer = 5
 
     Private ReadOnly pluginsMenu As New ArrayList
     Private ReadOnly prefixes As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
