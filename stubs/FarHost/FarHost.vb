@@ -130,13 +130,14 @@ Public Class FarObject
                 Case "cd"
                     Directory.SetCurrentDirectory(line.Substring(3).Trim())
                 Case "cur"
-                    m_Panel.CurrentName = line.Substring(4).Trim()
+                    m_Panel.CurrentItem = New PanelItem(line.Substring(4).Trim())
                 Case "sel"
-                    m_Panel.SelectedNames = words.Skip(1).ToArray()
+                    m_Panel.Selection = New PanelSelection(words.Skip(1).ToArray())
                 Case Else
                     Dim colon As Integer = line.IndexOf(":"c)
-                    If colon > 0 AndAlso prefixes.ContainsKey(line.Substring(0, colon)) Then
-                        prefixes(line.Substring(0, colon)).DefProc(line.Substring(colon + 1))
+                    Dim handler As Object = Nothing
+                    If colon > 0 AndAlso prefixes.TryGetValue(line.Substring(0, colon), handler) Then
+                        handler.DefProc(line.Substring(colon + 1))
                     Else
                         Console.WriteLine("Unknown command: {0}", line)
                     End If
@@ -274,18 +275,18 @@ End Class
 Public Class Panel
     Inherits HostObject
 
-    Friend CurrentName As String = ".."
-    Friend SelectedNames() As String = New String() {}
+    Friend CurrentItem As New PanelItem("..")
+    Friend Selection As New PanelSelection(New String() {})
 
     Public ReadOnly Property Current() As PanelItem
         Get
-            Return New PanelItem(CurrentName)
+            Return CurrentItem
         End Get
     End Property
 
     Public ReadOnly Property Selected() As PanelSelection
         Get
-            Return New PanelSelection(SelectedNames)
+            Return Selection
         End Get
     End Property
 End Class
@@ -293,20 +294,20 @@ End Class
 Public Class PanelSelection
     Inherits HostObject
 
-    Private ReadOnly names() As String
+    Private ReadOnly items() As PanelItem
 
     Public Sub New(ByVal names() As String)
-        Me.names = names
+        items = Array.ConvertAll(names, Function(name) New PanelItem(name))
     End Sub
 
     Public ReadOnly Property Size() As Integer
         Get
-            Return names.Length
+            Return items.Length
         End Get
     End Property
 
     Public Function Item(ByVal index As Integer) As PanelItem
-        Return New PanelItem(names(index))
+        Return items(index)
     End Function
 End Class
 
