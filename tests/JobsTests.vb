@@ -173,9 +173,11 @@ End Class"
         File.WriteAllText(Path.Combine(folder, "empty"), "")
         File.WriteAllText(Path.Combine(folder, "empty.md5dig"), "")
         File.WriteAllText(Path.Combine(folder, "gone.md5dig"), "0123")
+        File.WriteAllText(Path.Combine(folder, "b"), "")
+        Directory.CreateDirectory(Path.Combine(folder, "b.md5dig"))
         Connect()
 
-        Dim output As String = Typed("cd " & folder, "md5n:a.txt", "md5n:a.txt.md5dig", "md5n:empty.md5dig", "md5n:gone.md5dig", "md5n:missing")
+        Dim output As String = Typed("cd " & folder, "md5n:a.txt", "md5n:a.txt.md5dig", "md5n:empty.md5dig", "md5n:gone.md5dig", "md5n:missing", "md5n:b")
         File.AppendAllText(Path.Combine(folder, "a.txt"), "d")
         output &= Typed("md5n:a.txt.md5dig")
 
@@ -187,6 +189,7 @@ End Class"
             "[md5.NET] File [empty.md5dig] contains no digest",
             "[md5.NET] File [gone] not found",
             "[md5.NET] File [missing] not found",
+            "[md5.NET: Error] Access to the path '" & Path.Combine(folder, "b.md5dig") & "' is denied.",
             "[md5.NET] Test for file [a.txt] failed", ""}), output)
         Directory.Delete(folder, True)
     End Sub

@@ -73,8 +73,8 @@ Public Class Md5Checker
                 ' file is replaced.
                 digFile = FileName & md5digExt
                 strDigRef = md5File(FileName)
-                Dim sw As StreamWriter = New StreamWriter(digFile, False)
                 Try
+                    Dim sw As StreamWriter = New StreamWriter(digFile, False)
                     sw.Write(strDigRef)
                     sw.Close()
                     Far.Msg("File [" & digFile & "] created", "md5.NET")
