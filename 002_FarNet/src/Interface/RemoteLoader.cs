@@ -113,7 +113,7 @@ namespace Far.Net.Interface
 			{
 				cr = icc.CompileAssemblyFromFile( cp, filename );
 			
-				if(cr.Errors.Count > 0)
+				if(cr.Errors.HasErrors)
 				{
 					string errFileName=filename;
 					errFileName=errFileName+".log";
@@ -209,7 +209,7 @@ namespace Far.Net.Interface
 			if(!err)
 			{
 				cr.TempFiles.KeepFiles=false;
-				if(cr.Errors.Count > 0)
+				if(cr.Errors.HasErrors)
 				{
 					//VB.NET Error Log File Name
 					string errFileName=filename;
