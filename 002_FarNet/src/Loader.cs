@@ -69,6 +69,7 @@ namespace Far.Net
 				catch(Exception ex)
 				{
 					ErrDescription=ex.Message;
+					AppDomain.Unload(appDomain);
 				}
 				remoteLoader = d as RemoteLoader;
 			}
