@@ -86,9 +86,9 @@ GuidAttribute("6503CD4F-8713-4bc5-90E6-07A581899495")> _
 
                    ' A file named debug.flg in the plugin folder turns on a report of how many
                    ' add-ons loaded and whether the loader is local.
-                   Dim folderInfo As New FileInfo(System.IO.Path.Combine(pluginAssemblyDirectory, "debug.flg"))
+                   Dim debugFlag As New FileInfo(System.IO.Path.Combine(pluginAssemblyDirectory, "debug.flg"))
 
-                   If folderInfo.Exists Then
+                   If debugFlag.Exists Then
                        m_Far.Msg(String.Format("Loaded {0} .net-plugin(s) {1}", _
                                                 availablePlugins.Count, _
                                                 IIf(oLoader.IsLocal = True, _

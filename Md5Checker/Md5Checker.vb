@@ -41,13 +41,13 @@ Public Class Md5Checker
         End If
         Dim md5digExtRegex As Regex = New Regex(md5digExt & "$")
         Dim fi, testedFile As System.IO.FileInfo
-        Dim digFile, strDigRef, strTestedDigest, NewDigestFile As String
+        Dim digFile, strDigRef, strTestedDigest, testedFileName As String
         fi = New System.IO.FileInfo(FileName)
         If fi.Exists Then
             If fi.Extension = md5digExt Then
                 'We are going to test a file.
-                NewDigestFile = md5digExtRegex.Replace(FileName, "")
-                testedFile = New System.IO.FileInfo(NewDigestFile)
+                testedFileName = md5digExtRegex.Replace(FileName, "")
+                testedFile = New System.IO.FileInfo(testedFileName)
                 If testedFile.Exists Then
                     'Let's test the file.
                     Dim objReader As New System.IO.StreamReader(fi.FullName, System.Text.Encoding.ASCII)
@@ -60,13 +60,13 @@ Public Class Md5Checker
                         ' non-empty reference, so that case reports "failed".
                         strTestedDigest = md5File(testedFile.FullName)
                         Far.Msg("Test for file [" & _
-                                NewDigestFile & _
+                                testedFileName & _
                                 "] " & IIf(strDigRef = strTestedDigest, "successful", "failed"), "md5.NET")
                     Else
                         Far.Msg("File [" & FileName & "] contains no digest", "md5.NET")
                     End If
                 Else
-                    Far.Msg("File [" & NewDigestFile & "] not found", "md5.NET")
+                    Far.Msg("File [" & testedFileName & "] not found", "md5.NET")
                 End If
             Else  'File is not a digest, so we'll create one.
                 ' For example, "a.txt" gets "a.txt.md5dig"; append is False, so an existing digest
