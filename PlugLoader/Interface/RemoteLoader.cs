@@ -115,8 +115,7 @@ namespace Far.Net.Interface
 			
 				if(cr.Errors.HasErrors)
 				{
-					string errFileName=filename;
-					errFileName=errFileName+".log";
+					string errFileName=filename+".log";
 					// Appends, in Unicode, one block per failed compile: a timestamp, the compiler
 					// output, the errors, then a 33-dash rule and a blank line.
 					System.IO.StreamWriter sw=new System.IO.StreamWriter(errFileName,true,Encoding.Unicode);
@@ -147,7 +146,7 @@ namespace Far.Net.Interface
 				// Compile errors do not return early here; touching CompiledAssembly and its types
 				// makes a missing or unloadable result throw inside the try, sending it to the err
 				// branch.
-				int ss= cr.CompiledAssembly.GetTypes().Length;
+				cr.CompiledAssembly.GetTypes();
 			}
 			catch(Exception)
 			{
@@ -212,8 +211,7 @@ namespace Far.Net.Interface
 				if(cr.Errors.HasErrors)
 				{
 					//VB.NET Error Log File Name
-					string errFileName=filename;
-					errFileName=errFileName+".log";
+					string errFileName=filename+".log";
 					System.IO.StreamWriter sw=new System.IO.StreamWriter(errFileName,true,Encoding.Unicode);
 					sw.WriteLine("Compiled at {0}",DateTime.Now);
 
