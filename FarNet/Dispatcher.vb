@@ -99,7 +99,7 @@ GuidAttribute("6503CD4F-8713-4bc5-90E6-07A581899495")> _
                    availablePlugins.InitAll(m_Far)
                    ' Only the last error kept by the list is shown, so earlier initialisation
                    ' failures are not reported.
-                   If availablePlugins.LastError Is Nothing = False Then _
+                   If availablePlugins.LastError IsNot Nothing Then _
                        m_Far.Msg(String.Format("{0}", availablePlugins.LastError.Message), "Init plugins")
 
 			End If
@@ -269,7 +269,7 @@ GuidAttribute("6503CD4F-8713-4bc5-90E6-07A581899495")> _
                oLoader = New Loader(pluginAssemblyDirectory)
                LoadUserAssemblies()
                availablePlugins.InitAll(m_Far)
-               If availablePlugins.LastError Is Nothing = False Then _
+               If availablePlugins.LastError IsNot Nothing Then _
                    m_Far.Msg(String.Format("{0}", availablePlugins.LastError.Message), "Init plugins")
            End SyncLock
        End Sub
